@@ -443,6 +443,59 @@ Imports Native.Api
         End If
     End Sub
 
+    ''' <summary>
+    ''' The scenario's own run, on a pool thread. A failure switches the scenario off as in Go,
+    ''' since an exception here would end the process.
+    ''' </summary>
+    Private Sub goAsync(ByVal state As Object)
+        Try
+            If IsRemote Then
+                Dim program As String = "shutdown", parameters As String = ""
+                Select Case Action
+                    Case EAction.StartProgram : program = ProgramPath
+                    Case EAction.Shutdown : parameters = "/s /t 0"
+                    Case EAction.Restart : parameters = "/r /t 0"
+                    Case EAction.PowerOff : parameters = "/p"
+                    Case EAction.LogOff : parameters = "/l"
+                    Case EAction.Hibernate : parameters = "/h"
+                    Case EAction.Lock : program = "rundll32.exe" : parameters = "user32.dll,LockWorkStation"
+                    Case EAction.Sleep : program = "rundll32.exe" : parameters = "powrprof.dll,SetSuspendState 0,1,0"
+                End Select
+                If Force AndAlso program = "shutdown" Then parameters &= " /f"
+                ExecuteProcessRemote_TrowsException(MachineName, program, parameters, Remote.UserName, Misc.Decrypt(Remote.Password))
+                Return
+            End If
+            If Action <> EAction.StartProgram AndAlso Action <> EAction.Lock AndAlso Action <> EAction.LogOff Then
+                enableShutdownPrivilege()
+            End If
+            Select Case Action
+                Case EAction.StartProgram : Process.Start(ProgramPath)
+                Case EAction.Shutdown : Shutdown(Force)
+                Case EAction.Restart : Restart(Force)
+                Case EAction.PowerOff : Poweroff(Force)
+                Case EAction.Lock : [Lock]()
+                Case EAction.LogOff : Logoff(Force)
+                Case EAction.Hibernate : Hibernate(Force)
+                Case EAction.Sleep : [Sleep](Force)
+            End Select
+        Catch ex As Exception
+            Enabled = False
+            Done = True
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Windows shuts down, restarts, powers off, hibernates or sleeps only for a process that has
+    ''' enabled its SeShutdownPrivilege.
+    ''' </summary>
+    Private Shared Function enableShutdownPrivilege() As Boolean
+        Dim token As IntPtr
+        Dim privileges As New NativeFunctions.TOKEN_PRIVILEGES With {.PrivilegeCount = 1, .Attributes = NativeFunctions.SE_PRIVILEGE_ENABLED}
+        Return NativeFunctions.OpenProcessToken(Process.GetCurrentProcess().Handle, NativeFunctions.TOKEN_ADJUST_PRIVILEGES Or NativeFunctions.TOKEN_QUERY, token) AndAlso _
+            NativeFunctions.LookupPrivilegeValue(Nothing, NativeFunctions.SE_SHUTDOWN_NAME, privileges.Luid) AndAlso _
+            NativeFunctions.AdjustTokenPrivileges(token, False, privileges, 0, IntPtr.Zero, IntPtr.Zero)
+    End Function
+
     Private Shadows Function Hibernate(Optional ByVal force As Boolean = False) As Boolean
         Return NativeFunctions.SetSuspendState(True, force, False)
     End Function

@@ -35,7 +35,10 @@ Namespace Native.Api
 
         Public Declare Function OpenProcessToken Lib "advapi32.dll" (ByVal processHandle As IntPtr, ByVal desiredAccess As UInteger, ByRef tokenHandle As IntPtr) As Boolean
 
-        Public Declare Unicode Function LookupPrivilegeValue Lib "advapi32.dll" Alias "LookupPrivilegeValueW" (ByVal systemName As String, ByVal name As String, ByRef luid As Long) As Boolean
+        ' A DllImport, not a Declare, so that a systemName of Nothing goes as a null pointer.
+        <DllImport("advapi32.dll", EntryPoint:="LookupPrivilegeValueW", CharSet:=CharSet.Unicode)>
+        Public Shared Function LookupPrivilegeValue(ByVal systemName As String, ByVal name As String, ByRef luid As Long) As Boolean
+        End Function
 
         Public Declare Function AdjustTokenPrivileges Lib "advapi32.dll" (ByVal tokenHandle As IntPtr, ByVal disableAllPrivileges As Boolean, ByRef newState As TOKEN_PRIVILEGES, ByVal bufferLength As UInteger, ByVal previousState As IntPtr, ByVal returnLength As IntPtr) As Boolean
 

@@ -251,14 +251,15 @@ Imports Native.Api
         End Function
 
         ''' <summary>
-        ''' Only the time of day is compared, as in DailyDiff. The day of week plays no part, and a
-        ''' non-positive gap rolls over by 604800 seconds (7 days).
+        ''' Returns the seconds from t1 to the next run on this day of the week at this time of day,
+        ''' so both values must form valid dates. The gap is taken modulo one week, and a zero or
+        ''' negative one rolls over by 604800 seconds (7 days), so equal times give 604800, not 0.
         ''' </summary>
         Public Function WeeklyDiff(ByVal t1 As TTime) As Long
-            Dim dt1 As New DateTime(Me.Year, Me.Month, Me.Day, t1.Hour, t1.Minute, t1.Second)
+            Dim dt1 As New DateTime(t1.Year, t1.Month, t1.Day, t1.Hour, t1.Minute, t1.Second)
             Dim dt2 As New DateTime(Me.Year, Me.Month, Me.Day, Me.Hour, Me.Minute, Me.Second)
             Dim tmp1 As TimeSpan = dt2.Subtract(dt1)
-            Dim tmp2 As Long = tmp1.Ticks \ 10000000L
+            Dim tmp2 As Long = (tmp1.Ticks \ 10000000L) Mod 604800L
             If tmp2 > 0 Then
                 Return tmp2
             End If
@@ -268,22 +269,21 @@ Imports Native.Api
         End Function
 
         ''' <summary>
-        ''' Uses the same time-of-day gap as DailyDiff, but a non-positive gap rolls over by one
-        ''' fixed month length.
+        ''' Returns the seconds from t1 to the next run on this day of the month at this time of day,
+        ''' in t1's month or a later one, skipping months that lack the day, as ReadyForMothly
+        ''' does. A zero gap rolls over to the next run.
         ''' </summary>
         Public Function MonthlyDiff(ByVal t1 As TTime) As Long
-            Dim dt1 As New DateTime(Me.Year, Me.Month, Me.Day, t1.Hour, t1.Minute, t1.Second)
-            Dim dt2 As New DateTime(Me.Year, Me.Month, Me.Day, Me.Hour, Me.Minute, Me.Second)
-            Dim tmp1 As TimeSpan = dt2.Subtract(dt1)
-            Dim tmp2 As Long = tmp1.Ticks \ 10000000L
-            If tmp2 > 0 Then
-                Return tmp2
-            End If
-            Dim tmp3 As New DateTime
-            ' The month is measured from 0001-01-01, so it is always 31 days (2678400 seconds),
-            ' whatever the length of the current month.
-            Dim tmp As Long = tmp3.AddMonths(1).Ticks \ 10000000L
-            Return tmp + tmp2
+            Dim dt1 As New DateTime(t1.Year, t1.Month, t1.Day, t1.Hour, t1.Minute, t1.Second)
+            Dim month As New DateTime(t1.Year, t1.Month, 1)
+            Do
+                If Me.Day <= DateTime.DaysInMonth(month.Year, month.Month) Then
+                    Dim dt2 As New DateTime(month.Year, month.Month, Me.Day, Me.Hour, Me.Minute, Me.Second)
+                    Dim tmp2 As Long = dt2.Subtract(dt1).Ticks \ 10000000L
+                    If tmp2 > 0 Then Return tmp2
+                End If
+                month = month.AddMonths(1)
+            Loop
         End Function
 
     End Structure

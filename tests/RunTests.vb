@@ -15,8 +15,8 @@ Public Class RunTests
         Environment.SetEnvironmentVariable("STANDIN_LOG", _log)
     End Sub
 
-    Private Shared Function Go(ByVal action As Scenario.EAction, Optional ByVal force As Boolean = False, Optional ByVal type As Scenario.EDate = Scenario.EDate.Now, Optional ByVal enabled As Boolean = True) As Scenario
-        Dim item As New Scenario(New Scenario.TDate(type, New Scenario.TTime(DateTime.Now)), force, action) With {.Enabled = enabled}
+    Private Shared Function Go(ByVal action As Scenario.EAction, Optional ByVal force As Boolean = False, Optional ByVal type As Scenario.EDate = Scenario.EDate.Now, Optional ByVal enabled As Boolean = True, Optional ByVal path As String = Nothing) As Scenario
+        Dim item As New Scenario(New Scenario.TDate(type, New Scenario.TTime(DateTime.Now)), force, action, path) With {.Enabled = enabled}
         item.Go()
         Return item
     End Function
@@ -34,8 +34,7 @@ Public Class RunTests
         Dim script As String = _log & ".sh", mark As String = _log & ".mark"
         File.WriteAllText(script, "#!/bin/sh" & vbLf & "touch '" & mark & "'" & vbLf)
         Process.Start("chmod", "+x " & script).WaitForExit()
-        Dim item As New Scenario(New Scenario.TDate(Scenario.EDate.Now, New Scenario.TTime(DateTime.Now)), False, Scenario.EAction.StartProgram, script) With {.Enabled = True}
-        item.Go()
+        Go(Scenario.EAction.StartProgram, path:=script)
         For i As Integer = 1 To 100
             If File.Exists(mark) Then Exit For
             Thread.Sleep(100)
@@ -48,7 +47,7 @@ Public Class RunTests
         Go(Scenario.EAction.Shutdown, force:=True)
         Dim log As String = WaitForLog("ExitWindowsEx 5 0")
         Assert.Contains("ExitWindowsEx 5 0", log)
-        Assert.True(log.IndexOf("AdjustTokenPrivileges") < log.IndexOf("ExitWindowsEx"), log)
+        Assert.InRange(log.IndexOf("AdjustTokenPrivileges"), 0, log.IndexOf("ExitWindowsEx 5 0"))
         Go(Scenario.EAction.Lock)
         Assert.Contains("LockWorkStation", WaitForLog("LockWorkStation"))
         Go(Scenario.EAction.Hibernate)

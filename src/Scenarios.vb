@@ -462,7 +462,7 @@ Imports Native.Api
                     Case EAction.Sleep : program = "rundll32.exe" : parameters = "powrprof.dll,SetSuspendState 0,1,0"
                 End Select
                 If Force AndAlso program = "shutdown" Then parameters &= " /f"
-                ExecuteProcessRemote_TrowsException(MachineName, program, parameters, Remote.UserName, Misc.Decrypt(Remote.Password))
+                ExecuteProcessRemote_ThrowsException(MachineName, program, parameters, Remote.UserName, Misc.Decrypt(Remote.Password))
                 Return
             End If
             If Action <> EAction.StartProgram AndAlso Action <> EAction.Lock AndAlso Action <> EAction.LogOff Then
@@ -540,7 +540,7 @@ Imports Native.Api
         End If
     End Function
 
-    Private Shared Function ExecuteProcessRemote_TrowsException(ByVal TargetMachine As String, ByVal ProcessName As String, ByVal Paramaters As String, ByVal UserName As String, ByVal Password As SecureString) As Integer
+    Private Shared Function ExecuteProcessRemote_ThrowsException(ByVal TargetMachine As String, ByVal ProcessName As String, ByVal Parameters As String, ByVal UserName As String, ByVal Password As SecureString) As Integer
         Try
             Dim ConnOptions As New ConnectionOptions With { _
                 .EnablePrivileges = True, _
@@ -562,7 +562,7 @@ Imports Native.Api
 
             ' Program and parameters are joined by one space, so empty parameters leave a trailing
             ' space.
-            ProcInParams("CommandLine") = ProcessName & " " & Paramaters
+            ProcInParams("CommandLine") = ProcessName & " " & Parameters
             Dim ProcOutParams As ManagementBaseObject = ProcClass.InvokeMethod("Create", ProcInParams, Nothing)
 
             ' On success this returns the new process id. Every other return value becomes a

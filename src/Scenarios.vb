@@ -171,14 +171,13 @@ Imports Native.Api
         End Operator
 
         ''' <summary>
-        ''' Whole seconds between the two times, truncated toward zero (10,000,000 ticks per
-        ''' second). The result is negative when t2 is later, and this throws if either side is not
-        ''' a valid date.
+        ''' Whole seconds between the two times, truncated toward zero. The result is negative when
+        ''' t2 is later, and this throws if either side is not a valid date.
         ''' </summary>
         Public Shared Operator -(ByVal t1 As TTime, ByVal t2 As TTime) As Int64
             Dim d1 As New DateTime(t1.Year, t1.Month, t1.Day, t1.Hour, t1.Minute, t1.Second)
             Dim d2 As New DateTime(t2.Year, t2.Month, t2.Day, t2.Hour, t2.Minute, t2.Second)
-            Return (d1.Subtract(d2)).Ticks \ 10000000L
+            Return d1.Subtract(d2).Ticks \ TimeSpan.TicksPerSecond
         End Operator
 
         ''' <summary>
@@ -238,16 +237,13 @@ Imports Native.Api
         Public Function DailyDiff(ByVal t1 As TTime) As Long
             Dim dt1 As New DateTime(Me.Year, Me.Month, Me.Day, t1.Hour, t1.Minute, t1.Second)
             Dim dt2 As New DateTime(Me.Year, Me.Month, Me.Day, Me.Hour, Me.Minute, Me.Second)
-            Dim tmp1 As TimeSpan = dt2.Subtract(dt1)
-            Dim tmp2 As Long = tmp1.Ticks \ 10000000L
-            If tmp2 > 0 Then
-                Return tmp2
+            Dim seconds As Long = dt2.Subtract(dt1).Ticks \ TimeSpan.TicksPerSecond
+            If seconds > 0 Then
+                Return seconds
             End If
-            Dim tmp3 As New DateTime
-            ' tmp3 is DateTime.MinValue, so this is one day in whole seconds, 86400. For example,
-            ' Me at 08:00 and t1 at 09:00 give -3600, and 86400 - 3600 = 82800 seconds to wait.
-            Dim tmp As Long = tmp3.AddDays(1).Ticks \ 10000000L
-            Return tmp + tmp2
+            ' One day is 86400 seconds. For example, Me at 08:00 and t1 at 09:00 give -3600, and
+            ' 86400 - 3600 = 82800 seconds to wait.
+            Return TimeSpan.FromDays(1).Ticks \ TimeSpan.TicksPerSecond + seconds
         End Function
 
         ''' <summary>
@@ -258,14 +254,11 @@ Imports Native.Api
         Public Function WeeklyDiff(ByVal t1 As TTime) As Long
             Dim dt1 As New DateTime(t1.Year, t1.Month, t1.Day, t1.Hour, t1.Minute, t1.Second)
             Dim dt2 As New DateTime(Me.Year, Me.Month, Me.Day, Me.Hour, Me.Minute, Me.Second)
-            Dim tmp1 As TimeSpan = dt2.Subtract(dt1)
-            Dim tmp2 As Long = (tmp1.Ticks \ 10000000L) Mod 604800L
-            If tmp2 > 0 Then
-                Return tmp2
+            Dim seconds As Long = (dt2.Subtract(dt1).Ticks \ TimeSpan.TicksPerSecond) Mod 604800L
+            If seconds > 0 Then
+                Return seconds
             End If
-            Dim tmp3 As New DateTime
-            Dim tmp As Long = tmp3.AddDays(7).Ticks \ 10000000L
-            Return tmp + tmp2
+            Return TimeSpan.FromDays(7).Ticks \ TimeSpan.TicksPerSecond + seconds
         End Function
 
         ''' <summary>
@@ -279,8 +272,8 @@ Imports Native.Api
             Do
                 If Me.Day <= DateTime.DaysInMonth(month.Year, month.Month) Then
                     Dim dt2 As New DateTime(month.Year, month.Month, Me.Day, Me.Hour, Me.Minute, Me.Second)
-                    Dim tmp2 As Long = dt2.Subtract(dt1).Ticks \ 10000000L
-                    If tmp2 > 0 Then Return tmp2
+                    Dim seconds As Long = dt2.Subtract(dt1).Ticks \ TimeSpan.TicksPerSecond
+                    If seconds > 0 Then Return seconds
                 End If
                 month = month.AddMonths(1)
             Loop

@@ -94,7 +94,7 @@ Imports Native.Api
             Hour = CByte(h)
             Minute = CByte(m)
             Second = CByte(s)
-            Year = CInt(y)
+            Year = y
             Month = CByte(mo)
             Day = CByte(d)
         End Sub
@@ -117,9 +117,7 @@ Imports Native.Api
         ''' </summary>
         Public Overrides Function ToString() As String
             Dim d As New DateTime(Year, Month, Day, Hour, Minute, Second)
-            With d
-                Return .ToString(My.Settings.DateTimeFormat)
-            End With
+            Return d.ToString(My.Settings.DateTimeFormat)
         End Function
 
         ''' <summary>
@@ -214,15 +212,12 @@ Imports Native.Api
         ''' </summary>
         Public Function ReadyForWeekly(ByVal t1 As TTime) As Boolean
             Dim dt1 As New DateTime(t1.Year, t1.Month, t1.Day, t1.Hour, t1.Minute, t1.Second)
-            Dim dt_1 As DayOfWeek = dt1.DayOfWeek
-
             Dim dt2 As New DateTime(Me.Year, Me.Month, Me.Day, Me.Hour, Me.Minute, Me.Second)
-            Dim dt_2 As DayOfWeek = dt2.DayOfWeek
 
             If t1.Hour = Me.Hour AndAlso _
                         t1.Minute = Me.Minute AndAlso _
                         t1.Second = Me.Second AndAlso _
-                        dt_1 = dt_2 Then
+                        dt1.DayOfWeek = dt2.DayOfWeek Then
                 Return True
             Else
                 Return False

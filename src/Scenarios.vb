@@ -484,11 +484,11 @@ Imports Native.Api
             NativeFunctions.AdjustTokenPrivileges(token, False, privileges, 0, IntPtr.Zero, IntPtr.Zero)
     End Function
 
-    Private Shadows Function Hibernate(Optional ByVal force As Boolean = False) As Boolean
+    Private Function Hibernate(Optional ByVal force As Boolean = False) As Boolean
         Return NativeFunctions.SetSuspendState(True, force, False)
     End Function
 
-    Private Shadows Function [Sleep](Optional ByVal force As Boolean = False) As Boolean
+    Private Function [Sleep](Optional ByVal force As Boolean = False) As Boolean
         Return NativeFunctions.SetSuspendState(False, force, False)
     End Function
 

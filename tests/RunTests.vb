@@ -21,11 +21,15 @@ Public Class RunTests
         Return item
     End Function
 
-    Private Function WaitForLog(ByVal text As String) As String
+    Private Shared Sub WaitUntil(ByVal done As Func(Of Boolean))
         For i As Integer = 1 To 100
-            If File.Exists(_log) AndAlso File.ReadAllText(_log).Contains(text) Then Return File.ReadAllText(_log)
+            If done() Then Return
             Thread.Sleep(100)
         Next
+    End Sub
+
+    Private Function WaitForLog(ByVal text As String) As String
+        WaitUntil(Function() File.Exists(_log) AndAlso File.ReadAllText(_log).Contains(text))
         Return If(File.Exists(_log), File.ReadAllText(_log), "")
     End Function
 
@@ -35,10 +39,7 @@ Public Class RunTests
         File.WriteAllText(script, "#!/bin/sh" & vbLf & "touch '" & mark & "'" & vbLf)
         Process.Start("chmod", "+x " & script).WaitForExit()
         Go(Scenario.EAction.StartProgram, path:=script)
-        For i As Integer = 1 To 100
-            If File.Exists(mark) Then Exit For
-            Thread.Sleep(100)
-        Next
+        WaitUntil(Function() File.Exists(mark))
         Assert.True(File.Exists(mark))
     End Sub
 
@@ -67,10 +68,7 @@ Public Class RunTests
         Go(Scenario.EAction.Lock, enabled:=False)
         Assert.True(Go(Scenario.EAction.Lock, type:=Scenario.EDate.OneTime).Done)
         Dim broken As Scenario = Go(Scenario.EAction.StartProgram)
-        For i As Integer = 1 To 100
-            If Not broken.Enabled Then Exit For
-            Thread.Sleep(100)
-        Next
+        WaitUntil(Function() Not broken.Enabled)
         Assert.False(broken.Enabled)
         Assert.True(broken.Done)
         Assert.Single(WaitForLog("LockWorkStation").Split({vbLf}, StringSplitOptions.RemoveEmptyEntries))
